@@ -210,7 +210,7 @@ Public Class MainWindow
                 If gradientView.isGradient Then
                     If pump(i).isOldPumpType Then
                         ' Old-type pumps get a 50 ms pause before each start.
-                        Threading.Thread.Sleep(50)
+                        System.Threading.Thread.Sleep(50)
                         pump(i).StartPumping()
                     Else
                         pump(i).startGradient()
@@ -226,10 +226,10 @@ Public Class MainWindow
             btnStartStopRLC.Header = "Start"
             RLC.StopMoving()
             ' The sleeps block the UI thread. With two pumps, stopping takes about 150 ms.
-            Threading.Thread.Sleep(50)
+            System.Threading.Thread.Sleep(50)
             For i = 0 To pump.Count - 1
                 pump(i).StopPumping()
-                Threading.Thread.Sleep(50)
+                System.Threading.Thread.Sleep(50)
                 pump(i).StopPumping()
             Next
         End If

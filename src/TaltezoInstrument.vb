@@ -60,7 +60,7 @@ Public Class clsTaltezoInstrument
                     ' The port is closed after each probe. sendReceiveMsg reopens serPort on its
                     ' next call.
                     serPort.Close()
-                    Threading.Thread.Sleep(300)
+                    System.Threading.Thread.Sleep(300)
                 End If
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
@@ -153,7 +153,7 @@ Public Class clsTaltezoInstrument
             End If
             stwMsg.Start()
             serPort.Write(msgBytes, 0, 6)
-            Threading.Thread.Sleep(10)
+            System.Threading.Thread.Sleep(10)
 
             ' Reads until all ten reply bytes have arrived. A gap longer than ReadTimeout ends in
             ' the TimeoutException handler.

@@ -36,7 +36,7 @@ Module mdlDeclarations
     ''' </summary>
     Function MeasureString(candidate As String, txt As TextBlock) As Size
         Dim formattedText As New System.Windows.Media.FormattedText(candidate, System.Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight,
-                    New Windows.Media.Typeface(txt.FontFamily, txt.FontStyle, txt.FontWeight, txt.FontStretch), txt.FontSize, Brushes.Black, New System.Windows.Media.NumberSubstitution(), 1)
+                    New System.Windows.Media.Typeface(txt.FontFamily, txt.FontStyle, txt.FontWeight, txt.FontStretch), txt.FontSize, Brushes.Black, New System.Windows.Media.NumberSubstitution(), 1)
 
         Return New Size(formattedText.Width, formattedText.Height)
     End Function
