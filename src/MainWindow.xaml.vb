@@ -151,6 +151,22 @@ Public Class MainWindow
     Private Sub cnvsRightScale_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles cnvsRightScale.SizeChanged
         mainVM.drawRightYscale()
     End Sub
+    Private Sub mnuSetSpeedScale_Click(sender As Object, e As RoutedEventArgs) Handles mnuSetSpeedScale.Click
+        Dim newMax As Single = Val(InputBox("Speed scale maximum (mm/sec)", "Set speed scale", leftYscaleMax))
+        If newMax > 0 Then
+            leftYscaleMax = newMax
+            mainVM.drawLeftYscale()
+            mainVM.drawCnvsGraph()
+        End If
+    End Sub
+    Private Sub mnuSetRateScale_Click(sender As Object, e As RoutedEventArgs) Handles mnuSetRateScale.Click
+        Dim newMax As Single = Val(InputBox("Rate scale maximum (mL/min)", "Set rate scale", rightYscaleMax))
+        If newMax > 0 Then
+            rightYscaleMax = newMax
+            mainVM.drawRightYscale()
+            mainVM.drawCnvsGraph()
+        End If
+    End Sub
     Private Sub btnBasePlateHeater_Click(sender As Object, e As RoutedEventArgs) Handles btnBasePlateHeater.Click
         ' Heater state is read from the label text, not from the device.
         If btnBasePlateHeaterON_OFF.Content = "ON" Then 'turn off heater

@@ -25,6 +25,7 @@ Public Class clsMainVM
             Else
                 leftYscaleMax = 10
             End If
+            drawLeftYscale()
             NotifyPropertyChanged("RLCspeed")
             RLC.setSpeed(RLCsetSpeed)
             ' The gradient duration is recalculated before the redraw, so the redraw sees the new

@@ -110,6 +110,7 @@ Public Class clsPump
             Else
                 rightYscaleMax = 5
             End If
+            mainVM.drawRightYscale()
             mainVM.drawCnvsGraph()
         End Set
     End Property
@@ -140,6 +141,7 @@ Public Class clsPump
             Else
                 rightYscaleMax = 5
             End If
+            mainVM.drawRightYscale()
             mainVM.drawCnvsGraph()
         End Set
     End Property
