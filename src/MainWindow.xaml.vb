@@ -81,6 +81,12 @@ Public Class MainWindow
             mdlDeclarations.pumpRatePts(i) = New List(Of Point)
         Next
 
+        ' The scale canvases were laid out before mainVM had them, so they are drawn here once,
+        ' after the pumps for the rate key are in the list.
+        mainVM.drawXscale()
+        mainVM.drawLeftYscale()
+        mainVM.drawRightYscale()
+
 
         ' The timer is only configured here. Start on the RLC button runs it.
         StateTimer.Interval = New TimeSpan(0, 0, 0, 0, 500)
@@ -150,6 +156,9 @@ Public Class MainWindow
     End Sub
     Private Sub cnvsRightScale_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles cnvsRightScale.SizeChanged
         mainVM.drawRightYscale()
+    End Sub
+    Private Sub cnvsGraph_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles cnvsGraph.SizeChanged
+        mainVM.drawCnvsGraph()
     End Sub
     Private Sub mnuSetSpeedScale_Click(sender As Object, e As RoutedEventArgs) Handles mnuSetSpeedScale.Click
         Dim newMax As Single = Val(InputBox("Speed scale maximum (mm/sec)", "Set speed scale", leftYscaleMax))
@@ -384,6 +393,7 @@ Public Class MainWindow
         For i = 0 To pump.Count - 1
             pumpRatePts(i).Clear()
         Next
+        mainVM.drawCnvsGraph()
     End Sub
 
     Private Sub mnuOpen_Click(sender As Object, e As RoutedEventArgs) Handles mnuOpen.Click

@@ -19,7 +19,7 @@ Public Class clsTaltezoInstrument
     Public serPort As New SerialPort
     Public serPortname As String
     Public flConnected As Boolean = False
-    Public retMsg As Byte()
+    Public retMsg(9) As Byte
     Public msgBytes(5) As Byte
     Public flBusy As Boolean = False
     Public instrumentList As New List(Of InstrumentInfo)
@@ -221,8 +221,8 @@ Public Class clsTaltezoInstrument
 
     ''' <summary>
     ''' Builds the identity from reply bytes 3 to 6, each written as two decimal digits. Example:
-    ''' 8,0,0,1 becomes "08000001", which is 8000001, listed as RLC Basic. Returns 0 while retMsg is
-    ''' Nothing.
+    ''' 8,0,0,1 becomes "08000001", which is 8000001, listed as RLC Basic. Returns 0 while no reply
+    ''' has come.
     ''' </summary>
     Public Function GetIDN() As Integer
         msgBytes = New Byte(5) {&H66, &H10, &H0, &H0, &H0, &H34}
