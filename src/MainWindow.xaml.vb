@@ -331,9 +331,10 @@ Public Class MainWindow
                 For i = 0 To pump.Count - 1
                     If gradientView.isGradient Then
                         ' gradientDuration is in minutes, because ms are divided by 60000 per
-                        ' minute. t = 0 gives rate1 and t = 1 gives rate2. For example, 30000 ms
-                        ' of a 2-minute gradient gives t = 0.25, so rates 1 and 3 blend to 1.5.
-                        Dim t As Double = sw.ElapsedMilliseconds / (60000 * gradientView.gradientDuration)
+                        ' minute. t = 0 gives rate1 and t = 1 gives rate2, which is kept once the
+                        ' duration has passed. For example, 30000 ms of a 2-minute gradient gives
+                        ' t = 0.25, so rates 1 and 3 blend to 1.5.
+                        Dim t As Double = Math.Min(1, sw.ElapsedMilliseconds / (60000 * gradientView.gradientDuration))
                         rate = (1 - t) * pump(i).rate1 + t * pump(i).rate2
                     Else
                         rate = pump(i).rate1

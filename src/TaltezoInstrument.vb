@@ -72,12 +72,13 @@ Public Class clsTaltezoInstrument
 
 
     ''' <summary>
-    ''' Replaces serPort with a new port at 9600 baud, 8 data bits, no parity and one stop bit, then
-    ''' opens it. flConnected is set only when Open succeeds. On a failure the error is shown and
-    ''' the flag keeps its old value.
+    ''' Closes serPort and replaces it with a new port at 9600 baud, 8 data bits, no parity and one
+    ''' stop bit, then opens it. flConnected is set only when Open succeeds. On a failure the error
+    ''' is shown and the flag keeps its old value.
     ''' </summary>
     Public Sub setCOMport(portName As String)
         Try
+            serPort.Close()
             serPort = New SerialPort
 
             With serPort
@@ -104,8 +105,9 @@ Public Class clsTaltezoInstrument
     End Sub
 
     ''' <summary>
-    ''' Sends one six-byte command and waits for a ten-byte reply. On success retMsg holds the new
-    ''' reply. On timeout, a rejected reply or a busy abort, retMsg keeps its previous value.
+    ''' Sends one six-byte command and waits for a ten-byte reply. Bytes left from an earlier reply
+    ''' are discarded before sending. On success retMsg holds the new reply. On timeout, a rejected
+    ''' reply or a busy abort, retMsg keeps its previous value.
     ''' </summary>
     Public Sub sendReceiveMsg(msgBytes() As Byte)
 
@@ -151,6 +153,7 @@ Public Class clsTaltezoInstrument
             If Not serPort.IsOpen Then
                 serPort.Open()
             End If
+            serPort.DiscardInBuffer()
             stwMsg.Start()
             serPort.Write(msgBytes, 0, 6)
             System.Threading.Thread.Sleep(10)
@@ -221,11 +224,12 @@ Public Class clsTaltezoInstrument
 
     ''' <summary>
     ''' Builds the identity from reply bytes 3 to 6, each written as two decimal digits. Example:
-    ''' 8,0,0,1 becomes "08000001", which is 8000001, listed as RLC Basic. Returns 0 while no reply
-    ''' has come.
+    ''' 8,0,0,1 becomes "08000001", which is 8000001, listed as RLC Basic. retMsg is cleared first,
+    ''' so a port that does not answer gives 0, not an earlier port's identity.
     ''' </summary>
     Public Function GetIDN() As Integer
         msgBytes = New Byte(5) {&H66, &H10, &H0, &H0, &H0, &H34}
+        retMsg = New Byte(9) {}
         sendReceiveMsg(msgBytes)
 
         If retMsg IsNot Nothing Then

@@ -26,7 +26,7 @@ Public Class clsMainVM
                 leftYscaleMax = 10
             End If
             drawLeftYscale()
-            NotifyPropertyChanged("RLCspeed")
+            NotifyPropertyChanged("RLCsetSpeed")
             RLC.setSpeed(RLCsetSpeed)
             ' The gradient duration is recalculated before the redraw, so the redraw sees the new
             ' speed.

@@ -173,7 +173,8 @@ Public Class clsPump
         End Set
     End Property
     ''' <summary>
-    ''' Only types 0 and 1 replace the syringe list; any other type keeps the current one.
+    ''' Only types 0 and 1 replace the syringe list; any other type keeps the current one. A syringe
+    ''' index past the end of the new list moves to its last syringe.
     ''' </summary>
     Public Property pumpTypeIndex As Integer
         Get
@@ -186,11 +187,12 @@ Public Class clsPump
             ' tests for the pump type to define access to syringe volumes:
             If value = 0 Then
                 ' Taltezo: 
-                _syrSize = New List(Of Integer) From {1, 2, 5, 10, 20}
+                syrSize = New List(Of Integer) From {1, 2, 5, 10, 20}
             ElseIf value = 1 Then
                 ' Jumbo:
-                _syrSize = New List(Of Integer) From {1, 2, 5, 10, 20, 60}
+                syrSize = New List(Of Integer) From {1, 2, 5, 10, 20, 60}
             End If
+            If _syrIndex >= _syrSize.Count Then syrIndex = _syrSize.Count - 1
 
         End Set
     End Property
@@ -491,8 +493,7 @@ Public Class clsPump
     Public Sub setGradientTime(ByVal duration_sec As Double)
         ' duration in seconds. From 0.1 s to ...
         If isOldPumpType Then Exit Sub
-        ' Any exception while converting or sending ends the call with no effect visible to the
-        ' caller.
+        ' Any exception while converting or sending ends the call and is shown.
         Try
 
             ' Tenths of a second, truncated, so 300 s gives 3000. As with the rates, only the low
@@ -508,7 +509,7 @@ Public Class clsPump
             System.Threading.Thread.Sleep(200)
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
     Public Function getGradientRate1() As Point

@@ -4,7 +4,8 @@ Imports Point = System.Windows.Point
 
 ''' <summary>
 ''' Saves and loads one run as a folder of text files: Notes.txt, RLC Speed.txt and one "Pump N
-''' rate.txt" per pump. Each curve line holds X and Y, tab-separated, with two decimals.
+''' rate.txt" per pump. Each curve line holds X and Y, tab-separated, with two decimals and a
+''' decimal point in any culture, as Val reads them.
 ''' </summary>
 Module mdlIO
     ''' <summary>
@@ -36,7 +37,7 @@ Module mdlIO
                 Dim i As Integer
                 For i = 0 To speedPosPts.Count - 1
                     Dim pt As Point = speedPosPts(i)
-                    sw.WriteLine(pt.X.ToString("f2") & vbTab & pt.Y.ToString("f2"))
+                    sw.WriteLine(pt.X.ToString("f2", System.Globalization.CultureInfo.InvariantCulture) & vbTab & pt.Y.ToString("f2", System.Globalization.CultureInfo.InvariantCulture))
                 Next
                 sw.Close()
                 sw.Dispose()
@@ -50,7 +51,7 @@ Module mdlIO
                     Dim j As Integer
                     For j = 0 To pumpRatePts(pk).Count - 1
                         Dim pt As Point = pumpRatePts(pk).ElementAt(j)
-                        sw.WriteLine(pt.X.ToString("f2") & vbTab & pt.Y.ToString("f2"))
+                        sw.WriteLine(pt.X.ToString("f2", System.Globalization.CultureInfo.InvariantCulture) & vbTab & pt.Y.ToString("f2", System.Globalization.CultureInfo.InvariantCulture))
                     Next
                     sw.Close()
                     sw.Dispose()
@@ -110,7 +111,7 @@ Module mdlIO
                 Dim hw As Integer = 0 'count the pump files
                 Dim filesInDir As String() = IO.Directory.GetFiles(path)
                 For Each f As String In filesInDir
-                    If f.Contains("Pump") Then hw += 1
+                    If IO.Path.GetFileName(f).Contains("Pump") Then hw += 1
                 Next
                 ' Only warns. Files for pumps 1 to pump.Count are still loaded and the rest are
                 ' ignored.
@@ -175,7 +176,7 @@ Module mdlIO
                 Dim i As Integer
                 For i = 0 To speedPosPts.Count - 1
                     Dim pt As Point = speedPosPts(i)
-                    sw.WriteLine(pt.X.ToString("f2") & vbTab & pt.Y.ToString("f2"))
+                    sw.WriteLine(pt.X.ToString("f2", System.Globalization.CultureInfo.InvariantCulture) & vbTab & pt.Y.ToString("f2", System.Globalization.CultureInfo.InvariantCulture))
                 Next
                 sw.Close()
                 sw.Dispose()
@@ -187,7 +188,7 @@ Module mdlIO
                     Dim j As Integer
                     For j = 0 To pumpRatePts(pk).Count - 1
                         Dim pt As Point = pumpRatePts(pk).ElementAt(j)
-                        sw.WriteLine(pt.X.ToString("f2") & vbTab & pt.Y.ToString("f2"))
+                        sw.WriteLine(pt.X.ToString("f2", System.Globalization.CultureInfo.InvariantCulture) & vbTab & pt.Y.ToString("f2", System.Globalization.CultureInfo.InvariantCulture))
                     Next
                     sw.Close()
                     sw.Dispose()
