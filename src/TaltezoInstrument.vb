@@ -39,7 +39,6 @@ Public Class clsTaltezoInstrument
     Public Function GetInstruments() As Boolean
         Dim selectedCOM As String
         Dim instrumentFound As Boolean = False
-        Dim myDevice As String = ""
         Dim searcher As New ManagementObjectSearcher("SELECT * FROM Win32_SerialPort")
 
         For Each m As ManagementObject In searcher.Get()
@@ -111,13 +110,12 @@ Public Class clsTaltezoInstrument
     ''' </summary>
     Public Sub sendReceiveMsg(msgBytes() As Byte)
 
-        Dim timeOutInMiliseconds = 10
-        Dim retMsgByteValues(timeOutInMiliseconds - 1) As Byte
+        Dim replyLength = 10
+        Dim retMsgByteValues(replyLength - 1) As Byte
         Dim readLength As Integer
         Dim retlength As Integer = 0
         Dim bytesRecv As Integer = 0
-        Dim bytesTotal As Integer = timeOutInMiliseconds
-        Dim stwMsg As New Stopwatch
+        Dim bytesTotal As Integer = replyLength
 
         ' In demo mode only the identify command (&H10) is sent.
         If msgBytes(1) <> 16 And flDemoMode = True Then Exit Sub
@@ -133,9 +131,8 @@ Public Class clsTaltezoInstrument
 
             checkSumOrig = CInt(Math.Pow(2, 16) - checkSumOrig)
             Dim byteList = BitConverter.GetBytes(checkSumOrig)
-            Dim [neW] = byteList(0)
 
-            msgBytes(4) = [neW]
+            msgBytes(4) = byteList(0)
             If flBusy Then Debug.Print("Busy")
             stw.Restart()
             ' Waits up to 150 ms for another exchange to finish, then returns without sending.
@@ -154,7 +151,6 @@ Public Class clsTaltezoInstrument
                 serPort.Open()
             End If
             serPort.DiscardInBuffer()
-            stwMsg.Start()
             serPort.Write(msgBytes, 0, 6)
             System.Threading.Thread.Sleep(10)
 
@@ -168,7 +164,7 @@ Public Class clsTaltezoInstrument
 
             Loop While bytesTotal > 0
 
-            If retlength = 10 Then
+            If retlength = replyLength Then
                 ' Byte 1 of the reply is 1 when the command was accepted. A rejected &H1A command
                 ' marks the device as an old pump type.
                 If retMsgByteValues(1) <> 1 Then 'checksum error
@@ -180,7 +176,6 @@ Public Class clsTaltezoInstrument
                     If msgBytes(1) = 26 Then isOldPumpType = True
                     flBusy = False
                 Else
-                    retMsgByteValues(1) = 1
                     retMsg = retMsgByteValues
                     flBusy = False
                 End If
@@ -196,8 +191,6 @@ Public Class clsTaltezoInstrument
             MessageBox.Show(ex.Message)
             flBusy = False
         End Try
-
-        stwMsg.Stop()
     End Sub
     ''' <summary>
     ''' Writes two lowercase hex digits per byte, each followed by a space. Nothing gives "".
