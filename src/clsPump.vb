@@ -393,8 +393,8 @@ Public Class clsPump
         ' Reordering them gives the little-endian order BitConverter reads. retMsg must hold at
         ' least 7 bytes.
         Dim ret() As Byte = {retMsg(4), retMsg(3), retMsg(6), retMsg(5)}
-        Dim sel As Integer = BitConverter.ToInt32(ret, 0)
-        Return sel
+        Dim serialNumber As Integer = BitConverter.ToInt32(ret, 0)
+        Return serialNumber
     End Function
     ''' <summary>
     ''' col holds two bytes, low byte first as from BitConverter, and they are sent swapped.
@@ -428,9 +428,9 @@ Public Class clsPump
         msgBytes = New Byte() {&H66, &H83, &H0, &H0, &H0, &H34}
         sendReceiveMsg(msgBytes)
         Dim ret() As Byte = {retMsg(4), retMsg(3), retMsg(6), retMsg(5)}
-        Dim sel As Integer = BitConverter.ToInt32(ret, 0)
+        Dim syringeType As Integer = BitConverter.ToInt32(ret, 0)
         ' The convertion uses the hex word, whereas the dez value is given by a formula, so the return value must be switched
-        Return sel
+        Return syringeType
     End Function
     Public Function getState() As Integer
         ' check the pump state to continue
@@ -449,8 +449,8 @@ Public Class clsPump
         sendReceiveMsg(msgBytes)
         Dim ret() As Byte = {retMsg(4), retMsg(3), retMsg(6), retMsg(5)}
         ' The reply is in hundredths, so 250 gives 2.5 mL/min.
-        Dim sel As Single = BitConverter.ToInt32(ret, 0)
-        Return (sel / 100) ' value in the range of 0.01 - 999, given in ml/min.
+        Dim hundredths As Single = BitConverter.ToInt32(ret, 0)
+        Return (hundredths / 100) ' value in the range of 0.01 - 999, given in ml/min.
     End Function
     Public Sub setRemoteMode()
         msgBytes = New Byte() {&H66, &H14, &H10, &H10, &H0, &H34}
@@ -517,7 +517,6 @@ Public Class clsPump
         msgBytes = New Byte() {&H66, &H1A, &H0, &H0, &H0, &H34}
         sendReceiveMsg(msgBytes)
         System.Threading.Thread.Sleep(200)
-        Dim buff() As Byte = {retMsg(4), retMsg(3)}
         ' Returns the two raw reply bytes as X = byte 3 and Y = byte 4, not as a combined value.
         Return New Point(retMsg(3), retMsg(4))
     End Function
@@ -527,7 +526,6 @@ Public Class clsPump
         sendReceiveMsg(msgBytes)
         System.Threading.Thread.Sleep(200)
 
-        Dim retBuff() As Byte = {retMsg(4), retMsg(3)}
         Return New Point(retMsg(3), retMsg(4))
 
     End Function
@@ -538,7 +536,6 @@ Public Class clsPump
         sendReceiveMsg(msgBytes)
         System.Threading.Thread.Sleep(200)
 
-        Dim retBuff() As Byte = {retMsg(4), retMsg(3)}
         Return New Point(retMsg(3), retMsg(4))
 
     End Function

@@ -138,9 +138,9 @@ Public Class clsRLC
     Public Sub setSpeed(newSpeed As Double)
         actualSpeed = newSpeed
         If flDemoMode = False Then
-            Dim valu = CInt(Int(10 * newSpeed))
+            Dim tenths = CInt(Int(10 * newSpeed))
 
-            Dim speed() = BitConverter.GetBytes(valu)
+            Dim speed() = BitConverter.GetBytes(tenths)
             msgBytes = New Byte(5) {&H66, &H11, speed(1), speed(0), &H0, &H34}
             sendReceiveMsg(msgBytes)
         End If
