@@ -210,11 +210,10 @@ Public Class clsGradView
                 c.Width = 15
                 c.Height = 15
                 c.Fill = Brushes.LightGray
-                Dim e As Ellipse = c
-                cnvsGradient.Children.Add(e)
+                cnvsGradient.Children.Add(c)
                 ' Offsets of half the 15 px size centre the circle on the empty point.
-                Canvas.SetLeft(e, x3 - 7.5)
-                Canvas.SetTop(e, y3 - 7.5)
+                Canvas.SetLeft(c, x3 - 7.5)
+                Canvas.SetTop(c, y3 - 7.5)
 
                 Dim txt As New TextBlock
                 txt.Foreground = Brushes.Black

@@ -192,9 +192,6 @@ Public Class clsMainVM
             polyline.Points.Add(New Point(xpos, ypos))
         Next
         cnvsGraph.Children.Add(polyline)
-        Dim collection As New DoubleCollection
-        collection.Add(5)
-        collection.Add(5)
         For i As Integer = 0 To pump.Count - 1
             Dim polyline2 As New Polyline With {.Stroke = PumpColor(i), .StrokeThickness = 1}
             ' A pump with no rate points is skipped and draws no curve.
