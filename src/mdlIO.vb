@@ -108,14 +108,14 @@ Module mdlIO
                 End If
 
                 'Pumps
-                Dim hw As Integer = 0 'count the pump files
+                Dim pumpFileCount As Integer = 0
                 Dim filesInDir As String() = IO.Directory.GetFiles(path)
                 For Each f As String In filesInDir
-                    If IO.Path.GetFileName(f).Contains("Pump") Then hw += 1
+                    If IO.Path.GetFileName(f).Contains("Pump") Then pumpFileCount += 1
                 Next
                 ' Only warns. Files for pumps 1 to pump.Count are still loaded and the rest are
                 ' ignored.
-                If hw > pump.Count Then
+                If pumpFileCount > pump.Count Then
                     MessageBox.Show("Could not open all the pump files" & vbNewLine & "Try again using Demo Mode", "Warning")
                 End If
 

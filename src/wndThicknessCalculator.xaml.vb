@@ -26,7 +26,6 @@ Public Class wndThicknessCalculator
     Private Sub Calc()
         Try
             Dim rlcspeed, pumprate, coatingwidth, concentration, density As Single
-            Dim wptvmin As Single
 
             ' Val reads only a dot as the decimal point and returns 0 for empty or non-numeric
             ' text, so commas are turned into dots first.
@@ -37,24 +36,22 @@ Public Class wndThicknessCalculator
             density = Val(txtDensity.Text.Replace(",", "."))
 
             ' Уи = Vи / (S x n), где vи в пересчете на мл/мин
-            wptvmin = pumprate
-
             ' S x n
             Dim RLCspeedWidth As Single = 60 * rlcspeed / 10 * coatingwidth / 10
 
             ' Wet film thickness in micrometers
-            Dim wtpm2 As Single = 10000 * wptvmin / RLCspeedWidth
+            Dim wetThickness As Single = 10000 * pumprate / RLCspeedWidth
             ' Example: speed 5 and width 20 give 60 * 5/10 * 20/10 = 60, and pump rate 3 then
             ' gives 10000 * 3 / 60 = 500.
-            lblWetThicknessResult.Content = wtpm2.ToString("f2")
+            lblWetThicknessResult.Content = wetThickness.ToString("f2")
 
             ' dry thickness in micrometers
-            Dim dryTPM As Single = wptvmin * concentration / 1000
-            Dim dryTPm3 As Single = dryTPM / density
+            Dim solidsPerMinute As Single = pumprate * concentration / 1000
+            Dim solidsVolumePerMinute As Single = solidsPerMinute / density
             ' A zero speed, width or density divides a Single by zero, which yields Infinity or
             ' NaN instead of throwing, and the labels show that value.
-            Dim smTPm3 As Single = (1000 * 1000 * 10) * dryTPm3 / RLCspeedWidth
-            lblDryThicknessResult.Content = smTPm3.ToString("f1")
+            Dim dryThickness As Single = (1000 * 1000 * 10) * solidsVolumePerMinute / RLCspeedWidth
+            lblDryThicknessResult.Content = dryThickness.ToString("f1")
 
         Catch ex As Exception
         End Try
