@@ -326,12 +326,12 @@ Public Class clsGradView
         ' to find the correct yScale: round the maxRate up to wither 1, 2, 5 or 10...
 
         Dim maxVal As Double = 10 ^ Int(Math.Log10(maxRate))
-        Dim maxrate2 = maxRate / maxVal
-        If maxrate2 <= 1 Then
+        Dim scaledMaxRate = maxRate / maxVal
+        If scaledMaxRate <= 1 Then
             maxRate = maxVal * 1
-        ElseIf maxrate2 > 1 And maxrate2 <= 2 Then
+        ElseIf scaledMaxRate > 1 And scaledMaxRate <= 2 Then
             maxRate = maxVal * 2
-        ElseIf maxrate2 > 2 And maxrate2 <= 5 Then
+        ElseIf scaledMaxRate > 2 And scaledMaxRate <= 5 Then
             maxRate = maxVal * 5
         Else
             maxRate = maxVal * 10

@@ -284,7 +284,7 @@ Public Class clsPump
         Dim syrVol As Double
 
         If rate1 + rate2 > 0 Then
-            syrVol = Val(syrSize.Item(syrIndex)) ' ml
+            syrVol = syrSize.Item(syrIndex) ' ml
             ' Equal rates with a positive sum are both above zero, so this divides by a non-zero
             ' rate.
             If rate1 = rate2 Then
